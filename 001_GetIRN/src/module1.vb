@@ -121,7 +121,7 @@ Module Module1
     Private Function GetRemainingIRN(ByVal Custcode As String, ByVal BillNo As String, ByVal billdt As String) As String
         Dim result As String = CStr(0)
         Dim path As String
-        path = "http://saas-host.example//api/app/"
+        path = ConfigurationManager.AppSettings("SaaSApiUrl")
         Try
             Dim d_str As String = ""
             ' Builds a JSON string literal whose content is the object text, not a bare object.
@@ -163,12 +163,12 @@ Module Module1
             If environment = "P" Then
 
 
-                nic_Path = "https://api.mygstcafe.com/eicore/v1.03/einvewb/ewaybill"
+                nic_Path = ConfigurationManager.AppSettings("EwayBillUrlP")
                 headers.Add("CustomerId", "<PROD_CUSTOMER_ID>")
                 headers.Add("APIId", "<PROD_API_ID>")
                 headers.Add("APISecret", "<PROD_API_SECRET>")
             Else
-                nic_Path = "https://testapi.mygstcafe.com/eicore/v1.03/einvewb/ewaybill"
+                nic_Path = ConfigurationManager.AppSettings("EwayBillUrlT")
                 headers.Add("CustomerId", "<TEST_CUSTOMER_ID>")
                 headers.Add("APIId", "<TEST_API_ID>")
                 headers.Add("APISecret", "<TEST_API_SECRET>")
@@ -176,13 +176,13 @@ Module Module1
         Else
             If environment = "P" Then
 
-                nic_Path = "https://api.mygstcafe.com/eicore/v1.03/Invoice"
+                nic_Path = ConfigurationManager.AppSettings("InvoiceUrlP")
                 headers.Add("CustomerId", "<PROD_CUSTOMER_ID>")
                 headers.Add("APIId", "<PROD_API_ID>")
                 headers.Add("APISecret", "<PROD_API_SECRET>")
 
             Else
-                nic_Path = "https://testapi.mygstcafe.com/eicore/v1.03/Invoice"
+                nic_Path = ConfigurationManager.AppSettings("InvoiceUrlT")
                 headers.Add("CustomerId", "<TEST_CUSTOMER_ID>")
                 headers.Add("APIId", "<TEST_API_ID>")
                 headers.Add("APISecret", "<TEST_API_SECRET>")
