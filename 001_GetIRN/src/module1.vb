@@ -470,10 +470,13 @@ Module Module1
     End Function
     Public Function ConvertHashTableToArrays(ByVal LHashTable As Hashtable, ByRef KeysArray() As String, ByRef ValuesArray() As Object) As Boolean
         Try
+            ' ArrayAppend grows an Object array, which cannot be copied back into a String array.
+            Dim LKeysArray As Object() = KeysArray
             For Counter As Integer = 0 To LHashTable.Count - 1
-                ArrayAppend(KeysArray, LHashTable.Keys(Counter))
+                ArrayAppend(LKeysArray, LHashTable.Keys(Counter))
                 ArrayAppend(ValuesArray, LHashTable.Values(Counter))
             Next
+            KeysArray = Array.ConvertAll(LKeysArray, Function(LKey) CStr(LKey))
         Catch ex As Exception
             MsgBox(ex.Message & " " & ex.StackTrace.ToString)
         End Try
