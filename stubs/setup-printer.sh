@@ -6,6 +6,6 @@ set -e
 folder=${STANDIN_PRINTER_DIR:-/tmp/standin-printer}
 mkdir -p "$folder"
 install -m 0700 "$(dirname "$0")/standin-backend" /usr/lib/cups/backend/standin
-pgrep -x cupsd >/dev/null || cupsd
-until lpstat -r >/dev/null 2>&1; do sleep 0.2; done
+lpstat -r | grep -q 'is running' || cupsd
+until lpstat -r | grep -q 'is running'; do sleep 0.2; done
 lpadmin -p StandIn -E -v "standin:$folder" -m raw 2>/dev/null
