@@ -6,7 +6,7 @@
 Module StandIn
     Private ReadOnly HeaderNames As String() = {"GSTIN", "CustomerName", "Username", "Password", "Source", "CustomerId", "APIId", "APISecret"}
     Private ReadOnly Irns As New HashSet(Of String)
-    Private ReadOnly CustInvoices As New Dictionary(Of String, List(Of JObject))
+    Private ReadOnly CustInvoices As New Dictionary(Of String, Integer)
     Private Quota As Integer
     Private AckNo As Long = 0
     Private EwbNo As Long = 0
@@ -37,11 +37,9 @@ Module StandIn
 
     Private Function Answer(path As String, headers As Specialized.NameValueCollection, body As String) As String
         If path.EndsWith("/PostCustInvoice") Then
-            Dim invoice As JObject = JObject.Parse(JsonConvert.DeserializeObject(Of String)(body))
-            Dim custcode As String = CStr(invoice("custcode"))
-            If Not CustInvoices.ContainsKey(custcode) Then CustInvoices(custcode) = New List(Of JObject)
-            CustInvoices(custcode).Add(invoice)
-            Return JsonConvert.SerializeObject(CStr(Quota - CustInvoices(custcode).Count))
+            Dim custcode As String = CStr(JObject.Parse(JsonConvert.DeserializeObject(Of String)(body))("custcode"))
+            CustInvoices(custcode) = If(CustInvoices.ContainsKey(custcode), CustInvoices(custcode), 0) + 1
+            Return JsonConvert.SerializeObject(CStr(Quota - CustInvoices(custcode)))
         End If
         For Each name As String In HeaderNames
             If headers(name) Is Nothing Then Return Refuse("1001", "Header " & name & " is missing")
