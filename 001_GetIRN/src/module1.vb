@@ -43,11 +43,10 @@ Module Module1
         Dim result As String
         ' Arguments bind by position, so the request body posted is ary(9), the sixth argument
         ' ary(12) becomes the upload type, and the command-line Uploadtype lands in environment.
-        ' With the default "P", production endpoints are selected. This call sits outside the Try,
-        ' and an empty reply from a failed post makes JObject.Parse throw, which produces an
-        ' unsuccess line.
-        result = GenerateEInvoice(SLassecret, SLPwd, SLgstinid, SLcustid, SLaspid, Jsondata, Uploadtype)
+        ' With the default "P", production endpoints are selected. A failed post throws, which
+        ' produces an unsuccess line.
         Try
+            result = GenerateEInvoice(SLassecret, SLPwd, SLgstinid, SLcustid, SLaspid, Jsondata, Uploadtype)
             Dim deserialized As JObject = JObject.Parse(result)
             ' Stays -1 when status_cd is absent, so only an explicit 1 counts as success.
             Dim status_cd As Integer = -1
@@ -198,12 +197,12 @@ Module Module1
             Try
 
                 ' An absolute URI here overrides BaseAddress. The reply body is kept for any HTTP
-                ' status. If the post throws, the result stays "".
+                ' status. If the post fails, its error is passed on to Main.
                 Dim result1 As HttpResponseMessage = client.PostAsync(nic_Path, stringContent).Result
                 Dim response12 = result1.Content.ReadAsStringAsync().Result
                 result = response12
             Catch ex As Exception
-                MsgBox(ex.Message & " " & ex.StackTrace.ToString & "  GenerateEInvoice")
+                Throw New Exception(ex.GetBaseException().Message & "  GenerateEInvoice", ex)
             End Try
 
         End Using
@@ -321,7 +320,7 @@ Module Module1
             Dim ColNamesArray As String() = Split(ColumnNames, ",")
             Dim ColTypesArray As String() = Split(ColumnTypes, ",")
             If (ColNamesArray.Count <> ColTypesArray.Count) And ColumnTypes.Trim.Length > 0 Then
-                MsgBox("No. of columns differs no. of column types", CInt("AddColumnsInDataTable(ByRef LDataTable As DataTable, ByVal ColumnNames As String, Optional ByVal ColumnTypes As String = "", Optional ByVal ColumnsAfter As String = "", Optional ByVal ColumnsBefore As String = "") As DataTable "), New Diagnostics.StackTrace(True))
+                MsgBox("No. of columns differs no. of column types", MsgBoxStyle.OkOnly, New Diagnostics.StackTrace(True))
                 Return Nothing
             End If
             Dim ColumnIndex As Integer = -1
@@ -365,7 +364,7 @@ Module Module1
                             LDataTable.Columns.Add(ColName.Trim(), TypeOf_)
                         Case (ColDType > "") And (ColumnIndex > -1)
                             LDataTable.Columns.Add(ColName.Trim, Type.GetType(ColDType, False, True)).SetOrdinal(ColumnIndex)
-                            ColumnIndex -= 1
+                            ColumnIndex += 1
                             If ColumnIndex < 0 Then ColumnIndex = 0
                         Case Else
                             LDataTable.Columns.Add(ColName.Trim)
