@@ -13,7 +13,8 @@ Module Module1
     Private mFontName As String = "Courier New"
     Private FontCode As String = "0"
     ''' <summary>
-    ''' Used only as the right edge for code 217, in the same unit as the Graphics page.
+    ''' Used only as the right edge for code 217: the paper's width when the code runs, in the
+    ''' same unit as the Graphics page.
     ''' </summary>
     Private Paperwidth As Single = 595.0F
     ''' <summary>
@@ -75,10 +76,10 @@ Module Module1
                 MyDoc.DefaultPageSettings.Margins.Right = 0
                 MyDoc.DefaultPageSettings.Margins.Top = 0
                 MyDoc.DefaultPageSettings.Margins.Bottom = 0
-                ' Finds the first dot in the whole path, so a dot in a folder name cuts the name
-                ' there. Example: "C:\rep\day.txt" gives "C:\rep\day.pdf". A path with no dot
-                ' gives -1, Left then throws, and the handler below reports it.
-                Dim ix As Int16 = prnfile.IndexOf(".")
+                ' Finds the last dot in the path, the one before the extension. Example:
+                ' "C:\rep\day.txt" gives "C:\rep\day.pdf". A path with no dot gives -1, Left then
+                ' throws, and the handler below reports it.
+                Dim ix As Int16 = prnfile.LastIndexOf(".")
                 If printtype = "2" Then
                     Dim pdfFileNameWithPath As String = Left(prnfile, ix) & ".pdf"
                     ' The output file is written by the named printer's driver, in whatever format
@@ -90,6 +91,7 @@ Module Module1
                 End If
                 If printtype = "1" Then
                     ' Opens a fresh reader so the page loop starts from the first line.
+                    MyFile.Close()
                     MyFile = File.OpenText(prnfile)
                     MyDoc.PrinterSettings.PrintToFile = False
                     MyDoc.PrinterSettings.PrinterName = printerName
@@ -103,12 +105,13 @@ Module Module1
 
 
         If printtype = "3" Then
-            ' Example: "C:\rep\day.txt /D:LPT1". No message is shown if Print.exe cannot be
-            ' started.
-            Dim param As String = prnfile & " /D:" & prnport
+            ' Example: "C:\rep\day.txt" /D:LPT1. The quotes keep a path with spaces as one
+            ' argument.
+            Dim param As String = """" & prnfile & """ /D:" & prnport
             Try
                 Process.Start("Print.exe", param)
             Catch ex As Exception
+                MsgBox("ERROR_MESSAGE ( " + ex.Message + " )" + vbCrLf + vbCrLf + "STACK_TRACE  (" + ex.StackTrace.ToString + " )")
             End Try
         End If
         If printtype = "4" Then
@@ -164,9 +167,10 @@ Module Module1
                 Dim portHandle As SafeFileHandle = CreateFile(PrnPort & ":", System.IO.FileAccess.Write, 0, IntPtr.Zero, System.IO.FileMode.OpenOrCreate, 0, IntPtr.Zero)
                 If Not portHandle.IsInvalid Then
                     printRes = True
-                    Dim streamPort As New FileStream(portHandle, FileAccess.ReadWrite)
-                    streamPort.Write(byteSt, 0, byteSt.Length)
-                    streamPort.Close()
+                    Using streamPort As New FileStream(portHandle, FileAccess.ReadWrite)
+                        streamPort.Write(byteSt, 0, byteSt.Length)
+                        streamPort.Close()
+                    End Using
                 End If
             Catch ex As Exception
                 MsgBox("ERROR_MESSAGE ( " + ex.Message + " )" + vbCrLf + vbCrLf + "STACK_TRACE  (" + ex.StackTrace.ToString + " )")
@@ -254,40 +258,40 @@ Module Module1
                                     ' and any pending text are not drawn.
                                     GoTo finished
                                 Case 183
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     ' The height is in hundredths of an inch, as PaperSize uses;
                                     ' the width is kept.
                                     Dim psize As New PaperSize("Custom Paper Size", width, 432)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
 
                                 Case 184
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, 864)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
                                 Case 185
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, 288)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
                                 Case 186
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, 576)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
                                 Case 187
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, 648)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
                                 Case 188
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, 720)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
                                 Case 189
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, 792)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
                                 Case 190
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, 936)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
                                 Case 218, 219, 220, 221
                                     Dim mhash As Hashtable = prncntr(AscW(mychar) - 151)
                                     Dim custompapersize As Single = mhash("width")
@@ -295,9 +299,9 @@ Module Module1
                                     ' unchanged. The width is in hundredths of an inch, and the
                                     ' height is kept.
                                     If custompapersize > 0 Then
-                                        Dim height As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Height
+                                        Dim height As Integer = MyDoc.DefaultPageSettings.PaperSize.Height
                                         Dim psize As New PaperSize("Custom Paper Size", CInt(custompapersize), height)
-                                        MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
+                                        MyDoc.DefaultPageSettings.PaperSize = psize
                                     End If
 
 
@@ -308,27 +312,27 @@ Module Module1
                                 Case 192
                                     Dim newsize As Single = 13.0
                                     Dim newstyle As FontStyle = FontStyle.Regular
-                                    Dim newfont As New Font(mFontName, pointsize, fntstyle)
+                                    Dim newfont As New Font(mFontName, newsize, newstyle)
                                     ' Only actualy changes here; mfont stays as it is, and the
-                                    ' height comes from the current pointsize and fntstyle.
+                                    ' height comes from each code's own size.
                                     actualy = newfont.GetHeight(arg.Graphics)
                                 Case 193
                                     Dim newsize As Single = 11.05
                                     Dim newstyle As FontStyle = FontStyle.Regular
-                                    Dim newfont As New Font(mFontName, pointsize, fntstyle)
+                                    Dim newfont As New Font(mFontName, newsize, newstyle)
                                     actualy = newfont.GetHeight(arg.Graphics)
                                 Case 194
                                     Dim newsize As Single = 9
                                     Dim newstyle As FontStyle = FontStyle.Regular
-                                    Dim newfont As New Font(mFontName, pointsize, fntstyle)
+                                    Dim newfont As New Font(mFontName, newsize, newstyle)
                                     actualy = newfont.GetHeight(arg.Graphics)
                                 Case 195
                                     Dim newsize As Single = 7
                                     Dim newstyle As FontStyle = FontStyle.Regular
-                                    Dim newfont As New Font(mFontName, pointsize, fntstyle)
+                                    Dim newfont As New Font(mFontName, newsize, newstyle)
                                     actualy = newfont.GetHeight(arg.Graphics)
                                 Case 216
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim trialtext As String = StrDup(mtext.Length, "A")
                                     Dim SZ As SizeF = arg.Graphics.MeasureString(trialtext, mfont)
                                     Dim txtwidth As Int16 = SZ.Width
@@ -343,9 +347,9 @@ Module Module1
 
                                     Dim SZ As SizeF = arg.Graphics.MeasureString(trialtext, mfont)
                                     Dim txtwidth As Int16 = SZ.Width
-                                    ' Right-aligns against the fixed Paperwidth of 595, not the
-                                    ' current paper size. Example: a text width of 120 gives xPos
-                                    ' 475.
+                                    ' Right-aligns against the paper's width. Example: a width of
+                                    ' 850 and a text width of 120 give xPos 730.
+                                    Paperwidth = MyDoc.DefaultPageSettings.PaperSize.Width
                                     xPos = Paperwidth - txtwidth
                                     arg.Graphics.DrawString(mtext, mfont, mbrush, xPos, yPos)
                                     mtext = ""
@@ -353,15 +357,14 @@ Module Module1
                                     ' Parameterised codes are written as a marker, then
                                     ' comma-separated values, then a second marker. tp is the
                                     ' 0-based offset of the closing marker after the opening one.
-                                    ' The values are read as tp - counter1 + 1 characters, which
-                                    ' equals tp only when the opening marker is the first
-                                    ' character of the line. Example: marker + "10,20,300,20" +
-                                    ' marker at position 1 gives tp = 12 and ts = "10,20,300,20".
+                                    ' The values are the tp characters between the markers.
+                                    ' Example: marker + "10,20,300,20" + marker gives tp = 12 and
+                                    ' ts = "10,20,300,20".
                                     ' With no closing marker tp is -1, so Mid gets a negative
                                     ' length and throws; the handler at 507 reports it and the
                                     ' rest of the line is dropped.
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     Dim parts As String() = ts.Split(",")
                                     If parts.Count = 4 Then
                                         Dim start_X As Single = parts(0)
@@ -371,18 +374,16 @@ Module Module1
                                         ' Coordinates are absolute page positions in the Graphics
                                         ' page unit, not offsets from the current line.
                                         arg.Graphics.DrawLine(mpen, start_X, start_Y, end_X, end_Y)
-                                        ' Setting counter1 to tp + 2 places it on the closing
-                                        ' marker, so Next resumes after it (exact only when the
-                                        ' opening marker was at position 1). Lowering yPos stops a
-                                        ' line that holds only a drawing command from taking
-                                        ' vertical space.
-                                        counter1 = tp + 2
+                                        ' Adding tp + 1 places counter1 on the closing marker, so
+                                        ' Next resumes after it. Lowering yPos stops a line that
+                                        ' holds only a drawing command from taking vertical space.
+                                        counter1 += tp + 1
                                         mtext = ""
                                         yPos = yPos - actualy
                                     End If
                                 Case 223
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     Dim parts As String() = ts.Split(",")
                                     If parts.Count = 4 Then
                                         Dim start_X As Single = parts(0)
@@ -390,13 +391,13 @@ Module Module1
                                         Dim width As Single = parts(2)
                                         Dim height As Single = parts(3)
                                         arg.Graphics.DrawRectangle(mpen, start_X, start_Y, width, height)
-                                        counter1 = tp + 2
+                                        counter1 += tp + 1
                                         mtext = ""
                                         yPos = yPos - actualy
                                     End If
                                 Case 225
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     Dim parts As String() = ts.Split(",")
                                     If parts.Count = 3 Then
                                         Dim start_X As Single = parts(1)
@@ -409,15 +410,14 @@ Module Module1
                                         ' the handler at 507 reports it.
                                         Dim img As Image = Image.FromFile(imgpath)
                                         arg.Graphics.DrawImage(img, start_X, start_Y)
-                                        ' This also skips 12 characters beyond the closing marker,
-                                        ' unlike the other parameterised codes.
-                                        counter1 = tp + 14
+                                        img.Dispose()
+                                        counter1 += tp + 1
                                         mtext = ""
                                         yPos = yPos - actualy
                                     End If
                                 Case 224
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     ' Converting ts to Single throws on non-numeric text, which
                                     ' ends the line through the handler at 507.
                                     Dim newSize As Single = ts
@@ -445,25 +445,25 @@ Module Module1
                                     ' Line height only grows within a line, so a smaller font
                                     ' keeps the taller spacing.
                                     actualy = IIf(mfont.GetHeight() > actualy, mfont.GetHeight(), actualy)
-                                    counter1 = tp + 2
+                                    counter1 += tp + 1
                                 Case 226
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     ' CInt throws on non-numeric text, which ends the line through
                                     ' the handler at 507.
                                     Dim height As Integer = CInt(ts)
-                                    Dim width As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Width
+                                    Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, height)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
-                                    counter1 = tp + 2
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
+                                    counter1 += tp + 1
                                 Case 227
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     Dim width As Integer = CInt(ts)
-                                    Dim height As Integer = MyDoc.PrinterSettings.DefaultPageSettings.PaperSize.Height
+                                    Dim height As Integer = MyDoc.DefaultPageSettings.PaperSize.Height
                                     Dim psize As New PaperSize("Custom Paper Size", width, height)
-                                    MyDoc.PrinterSettings.DefaultPageSettings.PaperSize = psize
-                                    counter1 = tp + 2
+                                    MyDoc.DefaultPageSettings.PaperSize = psize
+                                    counter1 += tp + 1
 
                                 Case 228
 
@@ -473,7 +473,7 @@ Module Module1
                                     ' this change.
                                     oldcolor = mbrush.Color
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     Dim parts As String() = ts.Split(",")
                                     ' Four values are read as alpha, red, green, blue; three
                                     ' values are read as red, green, blue with full opacity.
@@ -489,7 +489,7 @@ Module Module1
                                         Dim c As Color = Color.FromArgb(a, r, g, b)
                                         mbrush = New SolidBrush(c)
                                         mpen = New Pen(c, 1.0F)
-                                        counter1 = tp + 2
+                                        counter1 += tp + 1
                                         yPos -= actualy
                                         mtext = ""
                                     End If
@@ -502,14 +502,14 @@ Module Module1
                                         Dim c As Color = Color.FromArgb(255, r, g, b)
                                         mbrush = New SolidBrush(c)
                                         mpen = New Pen(c, 1.0F)
-                                        counter1 = tp + 2
+                                        counter1 += tp + 1
                                         yPos -= actualy
                                         mtext = ""
                                     End If
                                 Case 231
 
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     Dim parts As String() = ts.Split(",")
                                     If parts.Count = 4 Then
                                         Dim start_X As Single = parts(0)
@@ -517,14 +517,14 @@ Module Module1
                                         Dim width As Single = parts(2)
                                         Dim height As Single = parts(3)
                                         arg.Graphics.FillRectangle(mbrush, start_X, start_Y, width, height)
-                                        counter1 = tp + 2
+                                        counter1 += tp + 1
                                         mtext = ""
                                         yPos = yPos - actualy
                                     End If
                                 Case 232
                                     Dim mfnt As Font
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
-                                    Dim ts As String = Mid(text, counter1 + 1, tp - counter1 + 1)
+                                    Dim ts As String = Mid(text, counter1 + 1, tp)
                                     Dim parts As String() = ts.Split(",")
                                     ' The values are x, y, box width, angle in degrees and text.
                                     ' The text cannot contain a comma, or the part count is no
@@ -549,7 +549,7 @@ Module Module1
                                         g.RotateTransform(-ang)
                                         g.TranslateTransform(-start_X - box_width / 2, -start_Y - box_height / 2)
 
-                                        counter1 = tp + 2
+                                        counter1 += tp + 1
                                         mtext = ""
                                         yPos = yPos - actualy
                                     End If
