@@ -17,13 +17,34 @@ Public Class PrinterTests
         Return Nothing
     End Function
 
+    ''' <summary>Prints the text as type 2 from a folder with a dot in its name and returns the file it gives.</summary>
+    Private Function PrintToFile(text As String) As String
+        Dim dotted As String = Directory.CreateDirectory(Path.Combine(Folder, "reports.2026")).FullName
+        File.WriteAllText(Path.Combine(dotted, "report.txt"), text)
+        Run(Exe, """" & Path.Combine(dotted, "report.txt") & "|2|StandIn""")
+        Return WaitForText(Path.Combine(dotted, "report.pdf"), "%%EOF" & vbLf)
+    End Function
+
+    Private Function Count(postScript As String, pattern As String) As Integer
+        Return Text.RegularExpressions.Regex.Matches(postScript, pattern, Text.RegularExpressions.RegexOptions.Multiline).Count
+    End Function
+
     <Fact>
     Public Sub Type2WritesThePagesToTheFileAndAFormFeedEndsAPage()
-        File.WriteAllText(TextFile, "First line of the report" & vbLf & "Second line" & Chr(12) & vbLf & "Third line, on page two" & vbLf)
-        Run(Exe, """" & TextFile & "|2|StandIn""")
-        Dim postScript As String = WaitForText(Path.Combine(Folder, "report.pdf"), "%%EOF" & vbLf)
+        Dim postScript As String = PrintToFile("First line of the report" & vbLf & "Second line" & Chr(12) & vbLf & "Third line, on page two" & vbLf)
         Assert.StartsWith("%!PS", postScript)
-        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(postScript, "^%%Page:", Text.RegularExpressions.RegexOptions.Multiline).Count)
+        Assert.Equal(2, Count(postScript, "^%%Page:"))
+    End Sub
+
+    <Fact>
+    Public Sub EveryDrawingCommandOnALineIsDrawnAndAPaperSizeHoldsForLaterPages()
+        Dim line As String = Chr(27) & Chr(27) & "b"
+        Dim report As String = "First line of the report" & Chr(27) & "C" & Chr(24) & vbLf &
+            line & "10,20,300,20" & line & line & "10,40,300,40" & line & vbLf & "Second line" & Chr(12) & vbLf &
+            String.Concat(Enumerable.Range(1, 30).Select(Function(number) "Line " & number & " of the report" & vbLf))
+        Dim postScript As String = PrintToFile(report)
+        Assert.Equal(2, Count(postScript, " m [0-9.]+ [0-9.]+ l S$"))
+        Assert.True(Count(postScript, "^%%Page:") > 2)
     End Sub
 
     <Fact>
@@ -56,8 +77,9 @@ Public Class PortTests
 
     <Fact>
     Public Sub Type3HandsTheFileToPrintExeForThePort()
-        File.WriteAllText(TextFile, "Invoice 17" & vbLf & "Total 100" & vbLf)
-        Run(Exe, """" & TextFile & "|3||0|LPT1""", New Dictionary(Of String, String) From {
+        Dim spaced As String = Path.Combine(Directory.CreateDirectory(Path.Combine(Ports, "day reports")).FullName, "report.txt")
+        File.WriteAllText(spaced, "Invoice 17" & vbLf & "Total 100" & vbLf)
+        Run(Exe, """" & spaced & "|3||0|LPT1""", New Dictionary(Of String, String) From {
             {"PORTS_DIR", Ports}, {"PATH", StubsFolder & ":" & Environment.GetEnvironmentVariable("PATH")}})
         Assert.Equal("Invoice 17" & vbLf & "Total 100" & vbLf, WaitForText(Path.Combine(Ports, "LPT1"), "Total 100" & vbLf))
     End Sub
