@@ -11,42 +11,40 @@ Module Module1
         ' Index 0 is the executable path, so index 1 is the request file. Without it this throws
         ' before any result file exists.
         Dim FilePath As String = arguments(1).Trim()
-        Dim Uploadtype As String = "P"
+        Dim ApiEnvironment As String = "P"
 
         ' Only exactly two user arguments override the default "P". More than two are ignored.
         If arguments.Count = 3 Then
-            Uploadtype = arguments(2)
+            ApiEnvironment = arguments(2)
         End If
 
-        Dim SourceFilePath As String
-        SourceFilePath = File.ReadAllText(FilePath)
+        Dim RequestText As String
+        RequestText = File.ReadAllText(FilePath)
 
         Dim ary As String()
         ' Fields are split on every "|", so no field, including ary(12), may contain one. Fewer
         ' than 13 fields throws here, before the Try, and no result file is written. Fields 10 and
         ' 11 are not read.
-        ary = SourceFilePath.Split("|")
+        ary = RequestText.Split("|")
         Dim ResultFilePath As String
         ResultFilePath = ary(0)
         Dim CustomerGST As String = ary(1)
         Dim CustId As String = ary(2)
         Dim CustBranch As String = ary(3)
         Dim SLID As String = ary(4)
-        Dim SLPwd As String = ary(5)
-        Dim SLgstinid As String = ary(6)
-        Dim SLcustid As String = ary(7)
-        Dim SLaspid As String = ary(8)
-        Dim SLassecret As String = ary(9)
-        Dim Jsondata As String = ary(12)
+        Dim SuppGstin As String = ary(5)
+        Dim SuppName As String = ary(6)
+        Dim Username As String = ary(7)
+        Dim Password As String = ary(8)
+        Dim BodyJson As String = ary(9)
+        Dim UploadType As String = ary(12)
 
 
         Dim result As String
-        ' Arguments bind by position, so the request body posted is ary(9), the sixth argument
-        ' ary(12) becomes the upload type, and the command-line Uploadtype lands in environment.
         ' With the default "P", production endpoints are selected. A failed post throws, which
         ' produces an unsuccess line.
         Try
-            result = GenerateEInvoice(SLassecret, SLPwd, SLgstinid, SLcustid, SLaspid, Jsondata, Uploadtype)
+            result = GenerateEInvoice(BodyJson, SuppGstin, SuppName, Username, Password, UploadType, ApiEnvironment)
             Dim deserialized As JObject = JObject.Parse(result)
             ' Stays -1 when status_cd is absent, so only an explicit 1 counts as success.
             Dim status_cd As Integer = -1
@@ -74,10 +72,10 @@ Module Module1
             End If
 
 
-            If CStr(status_cd) = "1" Then
+            If status_cd = 1 Then
                 ' The value "I" selects the invoice reply shape. Any other value, including "E",
                 ' is read as an e-way bill reply.
-                If Jsondata = "I" Then
+                If UploadType = "I" Then
                     Dim AckNo As String = ""
                     Dim irn_no As String = ""
                     AckNo = response_data("AckNo")
@@ -98,14 +96,12 @@ Module Module1
                     result = "success|" & ewaybillno & "|" & ewaybilldate & "|" & ewaybillvalid & "|" & CustId & "|" & CustBranch & "|" & SLID
                 End If
             Else
-                Dim ErrorCode1 As String = ErrorCode
-                Dim ErrorMessage1 As String = ErrorMessage
-                If (Jsondata = "I") Then
+                If (UploadType = "I") Then
                     ' The raw service reply is appended last. Because it may contain "|", it must
                     ' be read as everything after the fifth separator.
-                    result = "unsuccess" & "|" & CustId & "|" & CustBranch & "|" & ErrorCode1 & "|" & ErrorMessage1 & "|" & result
+                    result = "unsuccess" & "|" & CustId & "|" & CustBranch & "|" & ErrorCode & "|" & ErrorMessage & "|" & result
                 Else
-                    result = "unsuccess" & "|" & CustId & "|" & CustBranch & "|" & ErrorCode1 & "|" & ErrorMessage1 & "|" & result
+                    result = "unsuccess" & "|" & CustId & "|" & CustBranch & "|" & ErrorCode & "|" & ErrorMessage & "|" & result
                 End If
 
             End If
