@@ -114,23 +114,23 @@ Module Module1
 
 
     Private Function GetRemainingIRN(ByVal Custcode As String, ByVal BillNo As String, ByVal billdt As String) As String
-        Dim result As String = CStr(0)
+        Dim result As String = "0"
         Dim path As String
         path = ConfigurationManager.AppSettings("SaaSApiUrl")
         Try
-            Dim d_str As String = ""
+            Dim requestJson As String = ""
             ' Builds a JSON string literal whose content is the object text, not a bare object.
             ' Given X, Y, Z it yields
             ' "{\"custcode\":\"X\",\"invoiceno\":\"Y\",\"invoicedate\":\"Z\"}" with the outer
             ' quotes included. Values are inserted unescaped, so they must not contain quotes or
             ' backslashes.
-            d_str = """{\""custcode\"":\""" & Custcode & "\"",\""invoiceno\"":\""" & BillNo & "\"",\""invoicedate\"":\""" & billdt & "\""}"""
+            requestJson = """{\""custcode\"":\""" & Custcode & "\"",\""invoiceno\"":\""" & BillNo & "\"",\""invoicedate\"":\""" & billdt & "\""}"""
             Using client = New HttpClient()
                 client.BaseAddress = New Uri(path)
 
-                Dim stringContent As New StringContent(d_str, System.Text.Encoding.UTF8, "application/json")
-                Dim result1 As HttpResponseMessage = client.PostAsync("PostCustInvoice", stringContent).Result
-                result = result1.Content.ReadAsStringAsync().Result
+                Dim stringContent As New StringContent(requestJson, System.Text.Encoding.UTF8, "application/json")
+                Dim response As HttpResponseMessage = client.PostAsync("PostCustInvoice", stringContent).Result
+                result = response.Content.ReadAsStringAsync().Result
                 ' Strips every double quote, so a JSON string reply of "42" becomes 42. The body
                 ' is returned whatever the HTTP status.
                 result = result.Replace("""", "")
@@ -194,9 +194,8 @@ Module Module1
 
                 ' An absolute URI here overrides BaseAddress. The reply body is kept for any HTTP
                 ' status. If the post fails, its error is passed on to Main.
-                Dim result1 As HttpResponseMessage = client.PostAsync(nic_Path, stringContent).Result
-                Dim response12 = result1.Content.ReadAsStringAsync().Result
-                result = response12
+                Dim response As HttpResponseMessage = client.PostAsync(nic_Path, stringContent).Result
+                result = response.Content.ReadAsStringAsync().Result
             Catch ex As Exception
                 Throw New Exception(ex.GetBaseException().Message & "  GenerateEInvoice", ex)
             End Try
@@ -300,7 +299,6 @@ Module Module1
                 ' Rows are added only for segments at the deepest level. ColumnsJoined is never
                 ' cleared, so each row also carries values set earlier at shallower levels.
                 If LCurrentLevel = MaxLevelCount Then
-                    Dim dr = LDt.NewRow()
                     Call AddRowInDataTable(LDt, ColumnsJoined)
                 End If
                 LastLevel = 0
@@ -356,8 +354,7 @@ Module Module1
                             LDataTable.Columns.Add(ColName).SetOrdinal(ColumnIndex)
                             ColumnIndex += 1
                         Case (ColDType > "") And (ColumnIndex < 0)
-                            Dim TypeOf_ = Type.GetType(ColDType, True, True)
-                            LDataTable.Columns.Add(ColName.Trim(), TypeOf_)
+                            LDataTable.Columns.Add(ColName.Trim(), Type.GetType(ColDType, True, True))
                         Case (ColDType > "") And (ColumnIndex > -1)
                             LDataTable.Columns.Add(ColName.Trim, Type.GetType(ColDType, False, True)).SetOrdinal(ColumnIndex)
                             ColumnIndex += 1
