@@ -37,8 +37,7 @@ Module Module1
     ''' prints to MyPrinter in Consolas.
     ''' </summary>
     Public Sub Main()
-        Dim p As String = Environment.GetCommandLineArgs()(1)
-        Dim parmline As String = p
+        Dim parmline As String = Environment.GetCommandLineArgs()(1)
         Dim FontList As String() = {"Courier New", "Lucida Console", "Consolas", "Courier", "Lusida Sans Typewriter"}
         Dim prnfile As String
         Dim arr As String()
@@ -151,17 +150,13 @@ Module Module1
         Public Shared Function Printx(ByVal PrnFile As String, _
                                     ByVal PrnPort As String) As Boolean
 
-            Dim crlf As String = System.Convert.ToChar(13).ToString & System.Convert.ToChar(10).ToString()
-
             Dim printRes As Boolean = False
             Dim prn_str As String = File.ReadAllText(PrnFile)
             Try
 
-                Dim byteSt(prn_str.Length - 1) As Byte
-
                 ' ASCII encoding turns every character above 127 into "?", so only 7-bit codes
                 ' reach the port.
-                byteSt = System.Text.Encoding.ASCII.GetBytes(prn_str)
+                Dim byteSt As Byte() = System.Text.Encoding.ASCII.GetBytes(prn_str)
                 ' The port name gets a trailing colon, as in "LPT1:". Share mode 0 asks for
                 ' exclusive access, so the open fails while another process holds the port.
                 Dim portHandle As SafeFileHandle = CreateFile(PrnPort & ":", System.IO.FileAccess.Write, 0, IntPtr.Zero, System.IO.FileMode.OpenOrCreate, 0, IntPtr.Zero)
@@ -361,7 +356,7 @@ Module Module1
                                     ' Example: marker + "10,20,300,20" + marker gives tp = 12 and
                                     ' ts = "10,20,300,20".
                                     ' With no closing marker tp is -1, so Mid gets a negative
-                                    ' length and throws; the handler at 507 reports it and the
+                                    ' length and throws; the line's handler reports it and the
                                     ' rest of the line is dropped.
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
                                     Dim ts As String = Mid(text, counter1 + 1, tp)
@@ -407,7 +402,7 @@ Module Module1
                                         ' image is skipped.
                                         Dim imgpath = parts(0)
                                         ' Image.FromFile throws for a missing or unreadable file;
-                                        ' the handler at 507 reports it.
+                                        ' the line's handler reports it.
                                         Dim img As Image = Image.FromFile(imgpath)
                                         arg.Graphics.DrawImage(img, start_X, start_Y)
                                         img.Dispose()
@@ -419,7 +414,7 @@ Module Module1
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
                                     Dim ts As String = Mid(text, counter1 + 1, tp)
                                     ' Converting ts to Single throws on non-numeric text, which
-                                    ' ends the line through the handler at 507.
+                                    ' ends the line through the line's handler.
                                     Dim newSize As Single = ts
                                     ' Here Nothing is FontStyle.Regular (0), and IsDBNull is never
                                     ' true for an enum, so the Or branches always run. OR-ing onto
@@ -450,7 +445,7 @@ Module Module1
                                     Dim tp As Integer = Mid(text, counter1 + 1).IndexOf(mychar)
                                     Dim ts As String = Mid(text, counter1 + 1, tp)
                                     ' CInt throws on non-numeric text, which ends the line through
-                                    ' the handler at 507.
+                                    ' the line's handler.
                                     Dim height As Integer = CInt(ts)
                                     Dim width As Integer = MyDoc.DefaultPageSettings.PaperSize.Width
                                     Dim psize As New PaperSize("Custom Paper Size", width, height)
@@ -555,7 +550,7 @@ Module Module1
                                     End If
                                 Case 233
                                     ' oldfont is set only in Case Else. If no style code has run
-                                    ' yet it is Nothing, and this throws into the handler at 507.
+                                    ' yet it is Nothing, and this throws into the line's handler.
                                     mfont = New Font(oldfont.FontFamily.Name, oldfont.Size, oldfont.Style)
                                     yPos = yPos - actualy
                                 Case 234
@@ -678,7 +673,6 @@ finished:
         Dim lst As New List(Of Hashtable)
         Dim printercontrol As String = ""
         Dim mtable As New Hashtable
-        printercontrol = ""
 
 
         printercontrol = Chr(27) & "M" & Chr(27) & "W" & Chr(1)
@@ -1230,7 +1224,6 @@ finished:
     ''' the width is 120 or less.
     ''' </summary>
     Private Function GetFontToFitInRectangle(ByRef g As Graphics, ByVal TextString As String, ByVal wd As Single, ByRef ofont As Font) As Font
-        Dim cdir As Single = 0
         Dim testFont As Font = ofont
         Dim textArea As SizeF = g.MeasureString(TextString, ofont)
         Dim chk As Boolean = IIf(wd < textArea.Width, False, True)
